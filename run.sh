@@ -1,12 +1,15 @@
 #!/usr/bin/env bash
 # ./run.sh start: builds and starts the program on http://127.0.0.1:8080/inspection.aspx (the SQL
 # Server stand-in with the sample data, then Mono's FastCGI server behind nginx) until Ctrl+C.
-# ./run.sh test: the same in the background, then every test. Installs what a fresh machine lacks.
+# ./run.sh test: the same in the background, then every test (one drives headless Chromium).
+# Installs from Debian what a fresh machine lacks.
 set -euo pipefail
 cd "$(dirname "$0")"
 top=$PWD
 missing=""
-for package in mono-devel mono-fastcgi-server4 nginx-light curl; do
+packages="mono-devel mono-fastcgi-server4 nginx-light curl"
+[ "${1:-start}" != test ] || packages="$packages chromium"
+for package in $packages; do
   dpkg -s "$package" >/dev/null 2>&1 || missing="$missing $package"
 done
 if [ -n "$missing" ]; then

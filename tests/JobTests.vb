@@ -163,10 +163,14 @@ Public Class JobTests
 
     <Fact>
     Public Sub RowMoveButtonsMoveTheSelection()
-        Dim page = Search("txtWardCode", "1", "txtBookNum", "1", "txtPageNum", "1")
-
-        Assert.Contains("moveListRow(-1)", page.Element("btnRowMoveUp"))
-        Assert.Contains("moveListRow(1)", page.Element("btnRowMoveDown"))
+        ' The buttons work in the browser alone, so headless Chromium clicks them.
+        Using chrome As New Chromium(Browser.Site & "inspection.aspx")
+            chrome.Evaluate("document.getElementById('btnSearch').click()")
+            chrome.WaitFor("document.querySelectorAll('#sprList_t tr').length == 11")
+            Assert.Equal("2,0,1,1", chrome.Evaluate("fpSpreadSelect('sprList', 1, 0); document.getElementById('btnRowMoveDown').click(); document.getElementById('sprList_sel').value"))
+            Assert.Equal("0,0,1,1", chrome.Evaluate("document.getElementById('btnRowMoveUp').click(); document.getElementById('btnRowMoveUp').click(); document.getElementById('btnRowMoveUp').click(); document.getElementById('sprList_sel').value"))
+            Assert.Equal("1", chrome.Evaluate("String(document.querySelector('#sprList_t td.fpSel').parentNode.rowIndex)"))
+        End Using
     End Sub
 
     <Fact>

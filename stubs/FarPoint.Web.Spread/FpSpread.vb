@@ -50,7 +50,7 @@ Namespace FarPoint.Web.Spread
             writer.Write("<div id=""{0}"" class=""fpSpread {1}""><input type=""hidden"" id=""{0}_sel"" name=""{2}"" value=""{3}"" /><table id=""{0}_t""><tr>",
                          ClientID, CssClass, UniqueID, selection)
             For c = 0 To sheet.ColumnCount - 1
-                writer.Write("<th style=""width:{0}px"">{1}</th>", sheet.Columns(c).Width, HttpUtility.HtmlEncode(sheet.Columns(c).Label))
+                writer.Write("<th{0}>{1}</th>", If(sheet.Columns(c).Width > 0, " style=""width:" & sheet.Columns(c).Width & "px""", ""), HttpUtility.HtmlEncode(sheet.Columns(c).Label))
             Next
             writer.Write("</tr>")
             For r = 0 To sheet.RowCount - 1
