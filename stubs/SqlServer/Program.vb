@@ -151,7 +151,7 @@ Module Program
         Return Execute(sql, params, db, w)
     End Function
 
-    ''' <summary>Reads one RPC parameter value of the types SqlClient sends for Integer and String.</summary>
+    ''' <summary>Reads one RPC parameter value of the types SqlClient sends for Integer and String (up to 4000 characters).</summary>
     Private Function ReadValue(msg As Byte(), ByRef p As Integer) As Object
         Dim type = msg(p)
         Dim len As Integer
@@ -167,27 +167,9 @@ Module Program
                     Case Else : Return BitConverter.ToInt64(msg, p - 8)
                 End Select
             Case &HE7
-                Dim max = BitConverter.ToUInt16(msg, p + 1)
-                p += 8
-                If max = &HFFFF Then
-                    If BitConverter.ToUInt64(msg, p) = UInt64.MaxValue Then p += 8 : Return Nothing
-                    p += 8
-                    Dim buf As New MemoryStream
-                    Do
-                        len = BitConverter.ToInt32(msg, p)
-                        buf.Write(msg, p + 4, len)
-                        p += 4 + len
-                    Loop While len > 0
-                    Return Encoding.Unicode.GetString(buf.ToArray())
-                End If
-                len = BitConverter.ToUInt16(msg, p)
-                p += 2
-                If len = &HFFFF Then Return Nothing
-            Case &H63
+                len = BitConverter.ToUInt16(msg, p + 8)
                 p += 10
-                len = BitConverter.ToInt32(msg, p)
-                p += 4
-                If len < 0 Then Return Nothing
+                If len = &HFFFF Then Return Nothing
             Case Else
                 Throw New NotSupportedException("Parameter type " & type & " is not supported.")
         End Select
