@@ -838,9 +838,10 @@ Partial Public Class inspection
             If strSearchTownCode.Length > 0 Then
                 Dim iCol As Integer
                 Dim iRow As Integer
+                Dim isFound As Boolean = False
 
                 ' Town entries occupy code and name column pairs, hence Step 2, and a match
-                ' selects both cells. The outer loop stops only once a non-empty name was found.
+                ' selects both cells. The outer loop stops once a code matched.
                 For iCol = 0 To sprSelectTown.ActiveSheetView.ColumnCount - 1 Step 2
                     For iRow = 0 To sprSelectTown.ActiveSheetView.RowCount - 1
                         If strSearchTownCode = sprSelectTown.ActiveSheetView.Cells(iRow, iCol).Text Then
@@ -853,10 +854,11 @@ Partial Public Class inspection
                                 .ActiveColumn = iCol
                                 .SelectionModel.AddSelection(iRow, iCol, 1, 2)
                             End With
+                            isFound = True
                             Exit For
                         End If
                     Next iRow
-                    If txtTownName.Text.Length > 0 Then Exit For
+                    If isFound Then Exit For
                 Next iCol
 
             End If

@@ -33,6 +33,10 @@ Public Class JobTests
         Assert.Equal("", page.Value("hidMessage"))
         Assert.Equal("cssSearch", page.CssClass("btnSearch"))
 
+        ' A town beyond the first code / name pair replaces the name still shown.
+        page.Click("btnSearch", "txtTownCode", "2", "txtWardCode", "", "txtBookNum", "", "txtPageNum", "")
+        Assert.Equal("東町", page.Value("txtTownName"))
+
         page.Click("btnSearch", "txtTownCode", "", "txtWardCode", "3", "txtBookNum", "", "txtPageNum", "")
         Assert.Equal("該当する情報は存在しません。", page.Value("hidMessage"))
         Assert.Empty(page.Rows("sprList"))
