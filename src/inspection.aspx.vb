@@ -822,11 +822,10 @@ Partial Public Class inspection
                 SaveSessionInt("S_PAGE", nPage + 1)
 
                 pSheet = sprList.ActiveSheetView
-                ' Reads the tag of the row whose index equals the header row count, which exists
-                ' only when RowCount is larger. Tag items 2 to 4 are copied back into the
+                ' Reads the tag of the list's first row. Tag items 2 to 4 are copied back into the
                 ' precinct, book and page boxes.
-                If pSheet.RowCount > pSheet.ColumnHeader.RowCount Then
-                    pFindArg = CType(pSheet.Rows(pSheet.ColumnHeader.RowCount).Tag, String())
+                If pSheet.RowCount > 0 Then
+                    pFindArg = CType(pSheet.Rows(0).Tag, String())
                     If pFindArg IsNot Nothing Then
                         txtWardCode.Text = pFindArg(2)
                         txtBookNum.Text = pFindArg(3)

@@ -37,6 +37,10 @@ Public Class JobTests
         page.Click("btnSearch", "txtTownCode", "2", "txtWardCode", "", "txtBookNum", "", "txtPageNum", "")
         Assert.Equal("東町", page.Value("txtTownName"))
 
+        ' The boxes come from the list's first row, not its second.
+        page.Click("btnSearch", "txtTownCode", "", "txtWardCode", "4", "txtBookNum", "", "txtPageNum", "")
+        Assert.Equal({"04", "001", "001"}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
+
         page.Click("btnSearch", "txtTownCode", "", "txtWardCode", "3", "txtBookNum", "", "txtPageNum", "")
         Assert.Equal("該当する情報は存在しません。", page.Value("hidMessage"))
         Assert.Empty(page.Rows("sprList"))
@@ -65,15 +69,15 @@ Public Class JobTests
         Dim page = Search("txtWardCode", "1", "txtBookNum", "3")
 
         page.Click("btnSearchBookNext")
-        Assert.Equal({"1", "5", "1"}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
+        Assert.Equal({"01", "005", "001"}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
         Assert.Equal({"01", "005", "001"}, page.Rows("sprList")(0).Take(3).ToArray())
         page.Click("btnSearchWardNext")
         Assert.Equal({"02", "001", "001"}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
         page.Click("btnSearchWardNext")
-        Assert.Equal("4", page.Value("txtWardCode"))
+        Assert.Equal("04", page.Value("txtWardCode"))
         page.Click("btnSearchWardNext")
         Assert.Equal("次の投票区の情報は存在しません。", page.Value("hidMessage"))
-        Assert.Equal("4", page.Value("txtWardCode"))
+        Assert.Equal("04", page.Value("txtWardCode"))
     End Sub
 
     <Fact>
@@ -102,7 +106,7 @@ Public Class JobTests
         page.Click("btnSelectWard", "txtTownCode", "2", "txtBookNum", "7")
         Assert.Equal({"02", "04", "", ""}, page.Rows("sprSelectWard")(0))
         page.Click("btnSelectDecisionWard", "sprSelectWard", "0,1,1,1")
-        Assert.Equal({"04", "", ""}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
+        Assert.Equal({"04", "001", "001"}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
         Assert.Equal("東町", page.Value("txtTownName"))
         Assert.Single(page.Rows("sprList"))
         Assert.Equal("cssSearch", page.CssClass("btnSearch"))

@@ -42,7 +42,7 @@ Public Class RuleTests
         Dim page As New Browser
 
         page.Click("btnSearchBookPrev", "txtWardCode", "1", "txtBookNum", "5")
-        Assert.Equal({"1", "3", "1"}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
+        Assert.Equal({"01", "003", "001"}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
         page.Click("btnSearchPagePrev", "txtBookNum", "1", "txtPageNum", "")
         Assert.Equal({"01", "001", "001"}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
         page.Click("btnSearchPagePrev")

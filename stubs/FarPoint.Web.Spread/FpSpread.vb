@@ -84,7 +84,6 @@ Namespace FarPoint.Web.Spread
 
         Public Property ActiveRow As Integer
         Public Property ActiveColumn As Integer
-        Public ReadOnly Property ColumnHeader As New ColumnHeader
         Public ReadOnly Property SelectionModel As Model.ISheetSelectionModel = New Model.SheetSelectionModel
 
         Public Property RowCount As Integer
@@ -175,11 +174,6 @@ Namespace FarPoint.Web.Spread
                 SelectionModel.AddSelection(selections(i), selections(i + 1), selections(i + 2), selections(i + 3))
             Next
         End Sub
-    End Class
-
-    Public Class ColumnHeader
-        ''' <summary>The stand-in renders one caption row above the cells.</summary>
-        Public ReadOnly Property RowCount As Integer = 1
     End Class
 
     Public Class Column
