@@ -37,7 +37,7 @@ Public Class JobTests
         page.Click("btnSearch", "txtTownCode", "2", "txtWardCode", "", "txtBookNum", "", "txtPageNum", "")
         Assert.Equal("東町", page.Value("txtTownName"))
 
-        ' The boxes come from the list's first row, not its second.
+        ' The boxes come from the list's first row.
         page.Click("btnSearch", "txtTownCode", "", "txtWardCode", "4", "txtBookNum", "", "txtPageNum", "")
         Assert.Equal({"04", "001", "001"}, {page.Value("txtWardCode"), page.Value("txtBookNum"), page.Value("txtPageNum")})
 
