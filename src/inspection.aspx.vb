@@ -84,9 +84,9 @@ Partial Public Class inspection
         If IsPostBack Then
             ' Copied from the posted form so a value set in the browser reaches the server. When
             ' txtTownName is not posted, its existing text stays.
-            hidMessage.Value = CStr(Request.Form("hidMessage"))
+            hidMessage.Value = Request.Form("hidMessage")
             If Me.Request("txtTownName") IsNot Nothing Then
-                txtTownName.Text = CStr(Me.Request("txtTownName"))
+                txtTownName.Text = Me.Request("txtTownName")
             End If
         Else
             Dim isNoErrOccured As Boolean = True
@@ -297,16 +297,14 @@ Partial Public Class inspection
         If strInputNumberValue.Length > 0 Then
             If TryIntegerParse(strInputNumberValue, intInputValue) = True Then
                 Dim intUpperLimit As Integer
-                Dim intPlaceValue As Integer
 
                 ' Entries are clamped to the box width. With MaxLength 3 the limit is 10000, so
                 ' 12345 becomes 9999 and -5 becomes 0. An entry that does not parse stays
                 ' Integer.MinValue and leaves the input empty.
-                intUpperLimit = CInt((10.0 ^ (pInputNumArea.MaxLength + 1)))
-                intPlaceValue = intInputValue
-                If intPlaceValue < 0 Then
+                intUpperLimit = CInt(10.0 ^ (pInputNumArea.MaxLength + 1))
+                If intInputValue < 0 Then
                     intInputValue = 0
-                ElseIf intPlaceValue >= intUpperLimit Then
+                ElseIf intInputValue >= intUpperLimit Then
                     intInputValue = intUpperLimit - 1
                 End If
             End If
@@ -368,7 +366,6 @@ Partial Public Class inspection
     End Sub
 
     Protected Sub btnSearchMove_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSearchWardPrev.Click, btnSearchWardNext.Click, btnSearchBookPrev.Click, btnSearchBookNext.Click, btnSearchPagePrev.Click, btnSearchPageNext.Click
-        Const blnDIRECT_SEARCH As Boolean = IS_DIRECT_SEARCH_OF_MOVE_PAGE
         Dim pButton As System.Web.UI.WebControls.Button
         Dim iAction As enmSearchAction = enmSearchAction.NORMAL
 
@@ -573,7 +570,7 @@ Partial Public Class inspection
         pConnection = Nothing
         If strErrMsg.Length > 0 Then SetDBError(strErrMsg)
 
-        If blnWorkAroundAtKeyPoint And blnDIRECT_SEARCH Then
+        If blnWorkAroundAtKeyPoint And IS_DIRECT_SEARCH_OF_MOVE_PAGE Then
             DoSearch()
         End If
 
@@ -611,7 +608,7 @@ Partial Public Class inspection
         End If
 
         pSheet = Nothing
-        blnIsTown = CType(sender, System.Web.UI.WebControls.Button).Equals(btnSelectTown)
+        blnIsTown = sender.Equals(btnSelectTown)
         If blnIsTown Then
             ' The town list is filtered by the precinct code and the precinct list by the town
             ' code. A list is reloaded only when its filter differs from the one last used.
@@ -678,17 +675,17 @@ Partial Public Class inspection
     Protected Sub btnSelectClear_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSelectClearTown.Click, btnSelectClearWard.Click
         Dim strCurrentValue As String = Nothing
 
-        If (CType(sender, System.Web.UI.WebControls.Button).Equals(btnSelectClearTown)) Then
+        If (sender.Equals(btnSelectClearTown)) Then
             strCurrentValue = txtTownCode.Text
-        ElseIf (CType(sender, System.Web.UI.WebControls.Button).Equals(btnSelectClearWard)) Then
+        ElseIf (sender.Equals(btnSelectClearWard)) Then
             strCurrentValue = txtWardCode.Text
         Else
             Exit Sub
         End If
-        If (CType(sender, System.Web.UI.WebControls.Button).Equals(btnSelectClearTown)) Then
+        If (sender.Equals(btnSelectClearTown)) Then
             txtTownCode.Text = String.Empty
             txtTownName.Text = String.Empty
-        ElseIf (CType(sender, System.Web.UI.WebControls.Button).Equals(btnSelectClearWard)) Then
+        ElseIf (sender.Equals(btnSelectClearWard)) Then
             txtWardCode.Text = String.Empty
         End If
         ' The list is cleared only if the field held a value, so clearing an empty field keeps the
@@ -701,16 +698,15 @@ Partial Public Class inspection
         Me.Header.Title = GetMainViewTitle()
     End Sub
     Protected Sub btnSelectEnd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSelectDecisionTown.Click, btnSelectDecisionWard.Click
-        Dim isDoSearch As Boolean = True
         Dim pSheet As FarPoint.Web.Spread.SheetView = Nothing
         Dim pInputCode As System.Web.UI.WebControls.TextBox = Nothing
         Dim pSubInput As System.Web.UI.WebControls.TextBox = Nothing
 
-        If (CType(sender, System.Web.UI.WebControls.Button).Equals(btnSelectDecisionTown)) Then
+        If (sender.Equals(btnSelectDecisionTown)) Then
             pSheet = sprSelectTown.ActiveSheetView
             pInputCode = txtTownCode
             pSubInput = txtTownName
-        ElseIf (CType(sender, System.Web.UI.WebControls.Button).Equals(btnSelectDecisionWard)) Then
+        ElseIf (sender.Equals(btnSelectDecisionWard)) Then
             pSheet = sprSelectWard.ActiveSheetView
             pInputCode = txtWardCode
         Else
@@ -749,7 +745,7 @@ Partial Public Class inspection
 
         ' Only choosing a precinct searches at once. It blanks book and page first so the search
         ' starts at that precinct's first book and page.
-        If isDoSearch And sender.Equals(btnSelectDecisionWard) Then
+        If IS_DIRECT_SEARCH_OF_WARD_BUTTON And sender.Equals(btnSelectDecisionWard) Then
             If flgSuccess Then
                 txtBookNum.Text = String.Empty
                 txtPageNum.Text = String.Empty
