@@ -245,10 +245,10 @@ Partial Public Class inspection
     Protected Sub btnNumber_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnBook.Click, btnPage.Click
         Dim pButton As System.Web.UI.WebControls.Button
         Dim blnIsChangeFind As Boolean
-        Dim strNumArea As String
+        Dim strErrMsg As String
         Dim strSessionKey As String
         Dim strInputNumberValue As String
-        Dim pInputNumArea As System.Web.UI.WebControls.TextBox
+        Dim pInputTarget As System.Web.UI.WebControls.TextBox
 
         pButton = CType(sender, System.Web.UI.WebControls.Button)
 
@@ -260,39 +260,39 @@ Partial Public Class inspection
         End If
 
         Dim strTownCode As String
-        Dim numWardAndBooks() As String
+        Dim strWardAndBooks() As String
         Dim pFind As String
 
         strTownCode = GetSearchTownCode()
-        numWardAndBooks = GetSearchNumberCodes()
+        strWardAndBooks = GetSearchNumberCodes()
         ' The cache key is "town.precinct" for books and "town.precinct.book" for pages. The book
         ' value is blanked for the book range so the current book does not narrow it.
-        pFind = strTownCode & "." & numWardAndBooks(0)
+        pFind = strTownCode & "." & strWardAndBooks(0)
         If isBook Then
-            numWardAndBooks(1) = String.Empty
+            strWardAndBooks(1) = String.Empty
         Else
-            pFind &= "." & numWardAndBooks(1)
+            pFind &= "." & strWardAndBooks(1)
         End If
         blnIsChangeFind = (GetSessionStr(strSessionKey).Equals(pFind) = False)
-        strNumArea = SetInputNumberAreaMessage(blnIsChangeFind, isBook, strTownCode, numWardAndBooks(0), numWardAndBooks(1))
+        strErrMsg = SetInputNumberAreaMessage(blnIsChangeFind, isBook, strTownCode, strWardAndBooks(0), strWardAndBooks(1))
 
         ' Only a database error stops here. A validation message is shown in the label and the
         ' panel still opens.
-        If strNumArea.Length > 0 Then
-            SetDBError(strNumArea)
+        If strErrMsg.Length > 0 Then
+            SetDBError(strErrMsg)
             Exit Sub
         End If
         SaveSessionStr(strSessionKey, pFind)
 
         Dim intInputValue As Integer = Integer.MinValue
-        pInputNumArea = Nothing
+        pInputTarget = Nothing
 
         If isBook Then
-            pInputNumArea = txtBookNum
+            pInputTarget = txtBookNum
         Else
-            pInputNumArea = txtPageNum
+            pInputTarget = txtPageNum
         End If
-        strInputNumberValue = pInputNumArea.Text.Trim()
+        strInputNumberValue = pInputTarget.Text.Trim()
 
         If strInputNumberValue.Length > 0 Then
             If TryIntegerParse(strInputNumberValue, intInputValue) = True Then
@@ -301,7 +301,7 @@ Partial Public Class inspection
                 ' Entries are clamped to the box width. With MaxLength 3 the limit is 10000, so
                 ' 12345 becomes 9999 and -5 becomes 0. An entry that does not parse stays
                 ' Integer.MinValue and leaves the input empty.
-                intUpperLimit = CInt(10.0 ^ (pInputNumArea.MaxLength + 1))
+                intUpperLimit = CInt(10.0 ^ (pInputTarget.MaxLength + 1))
                 If intInputValue < 0 Then
                     intInputValue = 0
                 ElseIf intInputValue >= intUpperLimit Then
@@ -314,7 +314,7 @@ Partial Public Class inspection
         Else
             txtInputNum.Value = intInputValue.ToString
         End If
-        txtInputNum.MaxLength = pInputNumArea.MaxLength
+        txtInputNum.MaxLength = pInputTarget.MaxLength
 
         lblInputNumTitle.Text = pButton.Text
         pnlInputNumber.Visible = True
@@ -322,23 +322,23 @@ Partial Public Class inspection
 
     End Sub
     Protected Sub btnEndInputNum_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnEndInputNum.Click
-        Dim intSessionNo As Integer = Integer.MinValue
-        Dim intPostNo As Integer = Integer.MinValue
+        Dim intInputNo As Integer = Integer.MinValue
+        Dim intCurrentNo As Integer = Integer.MinValue
         Dim dtfFormatGG As System.Globalization.DateTimeFormatInfo
 
         dtfFormatGG = GetFormatGG()
         ' The caption tells which box the panel edits, so btnBook and btnPage must keep different
         ' texts.
         If lblInputNumTitle.Text.Equals(btnBook.Text) Then
-            TryIntegerParse(txtBookNum.Text, dtfFormatGG, intPostNo)
+            TryIntegerParse(txtBookNum.Text, dtfFormatGG, intCurrentNo)
         Else
-            TryIntegerParse(txtPageNum.Text, dtfFormatGG, intPostNo)
+            TryIntegerParse(txtPageNum.Text, dtfFormatGG, intCurrentNo)
         End If
-        TryIntegerParse(txtInputNum.Value, dtfFormatGG, intSessionNo)
+        TryIntegerParse(txtInputNum.Value, dtfFormatGG, intInputNo)
 
         ' Both sides are Integer.MinValue when blank or not numeric, so going from blank to blank
         ' does not clear the list.
-        If intPostNo <> intSessionNo Then
+        If intCurrentNo <> intInputNo Then
             Me.ClearList()
             btnSearch.CssClass = cCssSearchActive
         End If
@@ -410,7 +410,7 @@ Partial Public Class inspection
                 numWardAndBooks(2) = Integer.MinValue
         End Select
 
-        Dim strUpperLimit As Integer
+        Dim intUpperLimit As Integer
         Dim pConnection As SqlConnection
         Dim pCode() As String
         Dim sortOrder() As String
@@ -419,7 +419,7 @@ Partial Public Class inspection
         Dim isSuccess As Boolean = True
         Dim pFlagShow() As Integer = Nothing
         Dim pTable As DataTable
-        Dim blnWorkAroundAtKeyPoint As Boolean = False
+        Dim blnIsQueryDone As Boolean = False
 
         strErrMsg = String.Empty
         pConnection = CreateConnection()
@@ -436,7 +436,7 @@ Partial Public Class inspection
             isSuccess = (strErrMsg.Length = 0)
         End If
 
-        blnWorkAroundAtKeyPoint = False
+        blnIsQueryDone = False
         If isSuccess Then
             ReDim pCode(2)
             ' The leading and trailing spaces are part of the SQL text. " AND", "ORDER BY" and the
@@ -451,11 +451,11 @@ Partial Public Class inspection
                 Case Is >= enmSearchAction.SECTION_PAGE
                     ' The step range is capped by the box width, e.g. MaxLength 3 gives 10 ^ 4 =
                     ' 10000. A MaxLength above 8 gives a value beyond Integer, and CInt throws.
-                    strUpperLimit = CInt(10.0 ^ (txtPageNum.MaxLength + 1))
+                    intUpperLimit = CInt(10.0 ^ (txtPageNum.MaxLength + 1))
                 Case Is >= enmSearchAction.SECTION_BOOK
-                    strUpperLimit = CInt(10.0 ^ (txtBookNum.MaxLength + 1))
+                    intUpperLimit = CInt(10.0 ^ (txtBookNum.MaxLength + 1))
                 Case Else
-                    strUpperLimit = CInt(10.0 ^ (txtWardCode.MaxLength + 1))
+                    intUpperLimit = CInt(10.0 ^ (txtWardCode.MaxLength + 1))
             End Select
 
             ' Lower bound per level: precincts start at 0 and books at 1. Index 2 is never
@@ -495,7 +495,7 @@ Partial Public Class inspection
                             strSql &= " AND" & pCode(iIndex) & "< " & numWardAndBooks(iIndex).ToString
                             sortOrder(iIndex) = "DESC"
                         Else
-                            strSql &= " AND" & pCode(iIndex) & "< " & strUpperLimit.ToString
+                            strSql &= " AND" & pCode(iIndex) & "< " & intUpperLimit.ToString
                             sortOrder(iIndex) = "ASC"
                         End If
                         strSql &= " AND" & pCode(iIndex) & "> " & (nBaseOfSearchs(iIndex) - 1).ToString
@@ -505,7 +505,7 @@ Partial Public Class inspection
                         Else
                             strSql &= " AND" & pCode(iIndex) & "> " & (nBaseOfSearchs(iIndex) - 1).ToString
                         End If
-                        strSql &= " AND" & pCode(iIndex) & "< " & strUpperLimit.ToString
+                        strSql &= " AND" & pCode(iIndex) & "< " & intUpperLimit.ToString
                         sortOrder(iIndex) = "ASC"
                     Case Is >= enmSearchAction.SECTION_NUMBER + (iIndex + 1) * 2
                         strSql &= " AND" & pCode(iIndex) & "= " & numWardAndBooks(iIndex).ToString
@@ -562,7 +562,7 @@ Partial Public Class inspection
                 ' Set whenever the query ran, whether a row was found or not. The search below
                 ' then reloads the list with the fields as they now stand; when nothing was found
                 ' they keep their earlier values.
-                blnWorkAroundAtKeyPoint = True
+                blnIsQueryDone = True
             End If
         End If
 
@@ -570,7 +570,7 @@ Partial Public Class inspection
         pConnection = Nothing
         If strErrMsg.Length > 0 Then SetDBError(strErrMsg)
 
-        If blnWorkAroundAtKeyPoint And IS_DIRECT_SEARCH_OF_MOVE_PAGE Then
+        If blnIsQueryDone And IS_DIRECT_SEARCH_OF_MOVE_PAGE Then
             DoSearch()
         End If
 
@@ -769,7 +769,7 @@ Partial Public Class inspection
         Dim strResultWhere As String
         Dim strErrMsg As String
         Dim nPage As Integer
-        Dim strSearchArgument As String
+        Dim strMessage As String
 
         strSearchTownCode = GetSearchTownCode()
         strSearchNumberCodes = GetSearchNumberCodes()
@@ -805,12 +805,12 @@ Partial Public Class inspection
         If nPage < 0 Then
             hidMessage.Value = "表示済みページ数の情報が取得できません。"
         Else
-            strSearchArgument = String.Empty
-            strErrMsg = ShowList(strResultWhere, False, False, nPage, New Integer(2) {}, Nothing, strSearchArgument, "", "")
+            strMessage = String.Empty
+            strErrMsg = ShowList(strResultWhere, False, False, nPage, New Integer(2) {}, Nothing, strMessage, "", "")
             If strErrMsg.Length > 0 Then
                 SetDBError(strErrMsg)
-            ElseIf strSearchArgument.Length > 0 Then
-                hidMessage.Value = strSearchArgument
+            ElseIf strMessage.Length > 0 Then
+                hidMessage.Value = strMessage
             Else
                 Dim pSheet As FarPoint.Web.Spread.SheetView
                 Dim pFindArg As String()
@@ -1031,18 +1031,18 @@ Partial Public Class inspection
             ' Collapses consecutive values into runs. For example, 1,2,3,5,7,8 gives "1～3，5，7～8".
             ' intFrom starts at Integer.MinValue, so the first row always opens a run. A run of
             ' two, such as 7,8, is still written with "～".
-            For idxBO As Integer = 0 To pTable.Rows.Count - 1
-                intValue = DirectCast(pTable.Rows(idxBO).Item("Value"), Integer)
+            For idxRow As Integer = 0 To pTable.Rows.Count - 1
+                intValue = DirectCast(pTable.Rows(idxRow).Item("Value"), Integer)
                 If intValue > intFrom + 1 Then
-                    If intRowStart >= 0 AndAlso (idxBO - intRowStart > 1) Then
+                    If intRowStart >= 0 AndAlso (idxRow - intRowStart > 1) Then
                         strMessage &= "～" & intFrom.ToString
                     End If
                     If strMessage.Length > 0 Then
                         strMessage = strMessage & "，"
                     End If
                     strMessage = strMessage & intValue.ToString
-                    intRowStart = idxBO
-                ElseIf idxBO = pTable.Rows.Count - 1 Then
+                    intRowStart = idxRow
+                ElseIf idxRow = pTable.Rows.Count - 1 Then
                     strMessage &= "～" & intValue.ToString
                 End If
                 intFrom = intValue
